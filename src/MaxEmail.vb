@@ -31,6 +31,7 @@ Public Class MaxEmail
     End Structure
 
     Sub New(_CompanyName As String)
+        CompanyName = _CompanyName
     End Sub
 
     Private Sub FTPDownloadFile(downloadpath As String, ftpuri As String, ftpusername As String, ftppassword As String)
