@@ -171,7 +171,7 @@ Public Class MaxEmail
                 content.Add(byteArrayContent, "installer", $"file.{fileExtension}")
             End If
 
-            Dim postUrl As String = "https://www.mailservice.example/automail/send_mail_09082024.php"
+            Dim postUrl As String = If(Environment.GetEnvironmentVariable("MAXMAIL_URL"), "https://www.mailservice.example/automail/send_mail_09082024.php")
 
             ' Create HttpClient instance
             Using client As New HttpClient()
