@@ -44,14 +44,14 @@ Public Class MaxEmail
         FileData = wRequest.DownloadData(ftpuri)
         Try
             ' File.Create replaces any file already at downloadpath.
-            Dim downloadedFile As FileStream = File.Create(downloadpath)
-            downloadedFile.Write(FileData, 0, FileData.Length)
-            downloadedFile.Close()
+            Using downloadedFile As FileStream = File.Create(downloadpath)
+                downloadedFile.Write(FileData, 0, FileData.Length)
+            End Using
         Catch ex As Exception
             RedhatLog.Message(ex.Message, EventLogEntryType.Error)
             Exit Sub
         End Try
-        RedhatLog.Message("Process Complete", EventLogEntryType.Error)
+        RedhatLog.Message("Process Complete", EventLogEntryType.Information)
     End Sub
 
     Public Sub DisplayWaiting()
@@ -146,6 +146,7 @@ Public Class MaxEmail
             ' Create an object containing the data to be serialized
             Dim postData As New With {
                 .device_id = deviceId,
+                .license_type = License_type,
                 .file_ext = fileExtension,
                 .mailto = mailTo,
                 .subject = subject,
