@@ -68,10 +68,10 @@ Public Class MaxEmail
     Private Function Deserilaize(vl)
         Dim serializer As XmlSerializer = New XmlSerializer(GetType(Object))
         Dim reader As StringReader = New StringReader(vl)
-        Dim maket = serializer.Deserialize(reader)
+        Dim result = serializer.Deserialize(reader)
         reader.Close()
         reader.Dispose()
-        Return maket
+        Return result
     End Function
     Private Function Serialize(cl As Object) As String
         Dim serializer As XmlSerializer = New XmlSerializer(GetType(Object))
